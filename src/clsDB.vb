@@ -9,7 +9,7 @@ Public Class clsDB
     'setting
     Private EL As New DLL_Error_Log.clsErrorLog
     Dim sWorkingPath As String = Replace(Assembly.GetExecutingAssembly.Location, "Lib\", "")
-    Dim sSource As String = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf("\")) & "\" & "tcma"
+    Dim sSource As String = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf(Path.DirectorySeparatorChar)) & "\" & "tcma"
     Dim sUser As String = ""
     Dim sPWD As String = ""
     Dim sConnStr As String = ""
@@ -349,7 +349,7 @@ Public Class clsDB
         If IO.File.Exists(sAPPDATA) Then
             sAPPPATH = sAPPDATA
         Else
-            sAPPPATH = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf("\")) & "\Config"
+            sAPPPATH = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf(Path.DirectorySeparatorChar)) & "\Config"
         End If
 
         Try
@@ -425,7 +425,7 @@ Public Class clsDB
                     Case CStr(0)
                         'Access
                         If sSource = "TCMA" Then
-                            sSource = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf("\")) & "\" & "TCMA"
+                            sSource = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf(Path.DirectorySeparatorChar)) & "\" & "TCMA"
                             dr = .Select("name = 'Source'")
                             dr(0)("value") = sSource
                             ds.WriteXml(sAPPPATH)
@@ -476,6 +476,7 @@ Public Class clsDB
                                 '2012-06-18 - auto write mysql connection
                                 dr = .Select("name = 'Type'")
                                 dr(0)("value") = CInt(1)
+                                sDBType = dr(0)("value").ToString
                                 ds.WriteXml(sAPPPATH)
 
                             End If
