@@ -381,16 +381,6 @@ Public Class clsDB
                 End If
                 sDBType = dbTypeValue
 
-                '2012-06-04
-                '2nd Read Location
-                dr = .Select("name = 'Location'")
-
-                If dr.Length = 0 Then
-                    Return False
-                Else
-                    sLocationID = dr(0)("value").ToString
-                End If
-
                 '2013-02-06
                 'read language
                 dr = .Select("name = 'Language'")
@@ -403,6 +393,16 @@ Public Class clsDB
                     ds.WriteXml(sAPPPATH)
                 Else
                     msLang = dr(0)("value").ToString
+                End If
+
+                '2012-06-04
+                '2nd Read Location
+                dr = .Select("name = 'Location'")
+
+                If dr.Length = 0 Then
+                    Return False
+                Else
+                    sLocationID = dr(0)("value").ToString
                 End If
 
                 '3rd Read Computer IP
