@@ -6,6 +6,7 @@ cd "$(dirname "$0")"
 ROOT=$PWD
 PORT=3307
 DATA=$ROOT/.mariadb
+SOCK=/tmp/dllconnection-$PORT.sock
 PWD_GENERAL='<DB_PASSWORD_GENERAL>'
 
 PKGS="mono-devel libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil mariadb-server odbc-mariadb unixodbc xvfb xauth"
@@ -18,10 +19,10 @@ fi
 # the project's MariaDB server on 127.0.0.1:$PORT, data in .mariadb/
 if ! mariadb-admin -h127.0.0.1 -P$PORT -uroot -p"$PWD_GENERAL" ping >/dev/null 2>&1; then
     [ -d "$DATA/mysql" ] || mariadb-install-db --datadir="$DATA" --user=root --auth-root-authentication-method=normal >/dev/null 2>&1
-    nohup mariadbd --datadir="$DATA" --port=$PORT --bind-address=127.0.0.1 --skip-name-resolve --socket="$DATA/mariadb.sock" \
+    nohup mariadbd --datadir="$DATA" --port=$PORT --bind-address=127.0.0.1 --skip-name-resolve --socket="$SOCK" \
         --user=root --log-error="$DATA/error.log" >/dev/null 2>&1 &
-    for i in $(seq 60); do mariadb-admin --socket="$DATA/mariadb.sock" ping >/dev/null 2>&1 && break; sleep 1; done
-    mariadb --socket="$DATA/mariadb.sock" -uroot <<SQL
+    for i in $(seq 60); do mariadb-admin --socket="$SOCK" ping >/dev/null 2>&1 && break; sleep 1; done
+    mariadb --socket="$SOCK" -uroot <<SQL
 CREATE OR REPLACE USER 'root'@'127.0.0.1' IDENTIFIED BY '$PWD_GENERAL';
 GRANT ALL PRIVILEGES ON *.* TO 'root'@'127.0.0.1' WITH GRANT OPTION;
 SQL
