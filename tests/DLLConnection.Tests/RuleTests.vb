@@ -8,7 +8,7 @@ Public Class RuleTests
     Public Sub RollbackKeepsNoRowAndNoLogRow()
         Dim clsConn As clsDB = clsConnect("CREATE TABLE IF NOT EXISTS roll_back (id INT)",
                                           "CREATE TABLE IF NOT EXISTS tcma_log.roll_back (id INT, location_id VARCHAR(20), log_sql_action VARCHAR(10), log_sql TEXT, log_dt DATETIME)",
-                                          "DELETE FROM roll_back")
+                                          "DELETE FROM roll_back", "DELETE FROM tcma_log.roll_back")
 
         clsConn.beginTransaction()
         Assert.True(clsConn.bExNonQuery("INSERT INTO roll_back (id) VALUES (1)"))
