@@ -307,6 +307,7 @@ Public Class clsDB
 
     Public Sub Dispose()
         Try
+            RemoveHandler SystemEvents.PowerModeChanged, AddressOf PowerModeChanged
             conn.Close()
             Finalize()
         Catch ex As Exception
@@ -317,17 +318,18 @@ Public Class clsDB
     Public Function setDBScheme(ByVal psSchemeName As String) As Boolean
         Try
             If conn IsNot Nothing Then
-                conn.Open()
+                If conn.State = ConnectionState.Closed Then
+                    conn.Open()
+                End If
                 conn.ChangeDatabase(psSchemeName)
                 Return True
             End If
         Catch ex As Exception
             EL.errLog(ex, "")
-            Return False
-        Finally
             If conn.State = ConnectionState.Open Then
                 conn.Close()
             End If
+            Return False
         End Try
     End Function
 
@@ -642,7 +644,7 @@ Public Class clsDB
 
     'Transaction - begin
     'now the transaction system is desgined for local access
-    Public Sub beginTransaction(Optional ByVal pbLog As Boolean = True, Optional psStaff As String = "") '2013-1112
+    Public Function beginTransaction(Optional ByVal pbLog As Boolean = True, Optional psStaff As String = "") As Boolean '2013-1112
         Try
             If Not openConnection() Then
                 Throw New Exception
@@ -666,12 +668,15 @@ Public Class clsDB
             If psStaff <> "" Then
                 sStaff = psStaff
             End If
+            Return True
         Catch ex As Exception
             EL.errLog(ex, "")
+            gCommand = Nothing
             conn.Close()
+            Return False
         End Try
 
-    End Sub
+    End Function
 
     'Transaction - commit
     Public Function bCommitTransaction(Optional ByVal pbLog As Boolean = True) As Boolean
@@ -716,6 +721,11 @@ Public Class clsDB
         Try
             If Not gCommand Is Nothing Then
                 gTransaction.Rollback()
+                If Not commandLog Is Nothing Then
+                    transactionLog.Rollback()
+                    commandLog = Nothing
+                    connLog.Close()
+                End If
                 Return True
             Else
                 Return False
@@ -762,9 +772,9 @@ Public Class clsDB
                         End If
                     End If
 
-                    '-----------Access system-----------
+                    '-----------Access, SQL Server system-----------
                     Select Case sDBType
-                        Case CStr(0)
+                        Case CStr(0), CStr(2)
                             command.ExecuteNonQuery()
                             conn.Close()
                             Return True
@@ -819,7 +829,7 @@ Public Class clsDB
                 writeQueryTime(SQL, Now - dtSt)
 
                 Select Case sDBType
-                    Case CStr(0)  'Access 
+                    Case CStr(0), CStr(2)  'Access, SQL Server
                         Return True
                     Case CStr(1)  'MySQL                           
                         If pbLog = True Then
@@ -877,7 +887,7 @@ Public Class clsDB
                 If dataReader.HasRows Then
                     dataReader.Read()       'do not determine the number of rows
 
-                    If Not dataReader.IsDBNull(0) Then
+                    If Not dataReader.IsDBNull(dataReader.GetOrdinal(pCol)) Then
                         TS = dataReader(pCol)
                         dataReader.Close()
                     Else
@@ -1022,6 +1032,8 @@ Public Class clsDB
                 conn.Close()
                 conn.Dispose()
             End If
+            clsKey.Dispose()
+            clsCheck.Dispose()
         End Try
     End Function
 
@@ -1138,7 +1150,7 @@ Public Class clsDB
 
         For Each sKeyWord In clonearrInvariantInfo
             If InStr(sKeyWord.ToString, ".") Then
-                arrCurrentInfo.Remove(sKeyWord)
+                arrInvariantInfo.Remove(sKeyWord)
             End If
         Next
         '2013-03-06, CRF-0000426, End
@@ -1207,6 +1219,9 @@ Public Class clsDB
                     Return True
                 End If
             Else
+                transactionLog.Rollback()
+                commandLog = Nothing
+                connLog.Close()
                 Return False
             End If
         Catch ex As Exception
@@ -1400,6 +1415,7 @@ Public Class clsDB
                                     clsSelect.setClsDB("SELECT * FROM " & psTableName & " WHERE " & condExp, connLogSelect)
                                     dtOriTbl = clsSelect.DataTable
                             End Select
+                            clsSelect.Dispose()
 
                         End If
 
@@ -1820,15 +1836,16 @@ Public Class clsDB
                                     parrCondition(13) = "'已跟病人編號 " & psPatID & " 之病人紀錄進行合併' "
                             End Select
                         Else
-                            parrCondition(13) = "'已跟病人編號 " & psPatID & " 之病人進行合併, " & parrCondition(12).ToString.Replace("'", "") & "'"
+                            Dim sRemark As String = parrCondition(13).ToString.Replace("'", "")
+                            parrCondition(13) = "'已跟病人編號 " & psPatID & " 之病人進行合併, " & sRemark & "'"
 
                             Select Case msLang '2013-02-06
                                 Case "sc"
-                                    parrCondition(13) = "'已跟病人编号 " & psPatID & " 之病人进行合并, " & parrCondition(12).ToString.Replace("'", "") & "'"
+                                    parrCondition(13) = "'已跟病人编号 " & psPatID & " 之病人进行合并, " & sRemark & "'"
                                 Case "en"
-                                    parrCondition(13) = "'Has been merged with patient record " & psPatID & ", " & parrCondition(12).ToString.Replace("'", "") & "'"
+                                    parrCondition(13) = "'Has been merged with patient record " & psPatID & ", " & sRemark & "'"
                                 Case Else
-                                    parrCondition(13) = "'已跟病人編號 " & psPatID & " 之病人進行合併, " & parrCondition(12).ToString.Replace("'", "") & "'"
+                                    parrCondition(13) = "'已跟病人編號 " & psPatID & " 之病人進行合併, " & sRemark & "'"
                             End Select
                         End If
                     End If

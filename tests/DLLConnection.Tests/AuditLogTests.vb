@@ -44,6 +44,11 @@ Public Class AuditLogTests
         Assert.True(clsConn.bExNonQuery("DELETE FROM patient WHERE pat_id = 'TP1'", True, "TP2"))
 
         Assert.Equal("Has been merged with patient record TP2|Chan|M", sValue("SELECT CONCAT_WS('|', pat_remark, CONVERT(AES_DECRYPT(pat_name_en, 'tcma'), CHAR), pat_sex) AS v FROM tcma_log.patient WHERE pat_id = 'TP1' AND log_sql_action = 'DELETE'"))
+
+        'a remark already there stays after the note
+        Assert.True(clsConn.bExNonQuery("INSERT INTO patient (pat_id, pat_referal, pat_remark) VALUES ('TP3', 'Friend', 'Allergic')", False))
+        Assert.True(clsConn.bExNonQuery("DELETE FROM patient WHERE pat_id = 'TP3'", True, "TP2"))
+        Assert.Equal("Has been merged with patient record TP2, Allergic", sValue("SELECT pat_remark AS v FROM tcma_log.patient WHERE pat_id = 'TP3'"))
     End Sub
 
     <Fact>

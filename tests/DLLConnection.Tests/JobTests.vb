@@ -56,13 +56,19 @@ Public Class JobTests
         Dim clsConn As clsDB = clsConnect("DELETE FROM key_setting WHERE key_name LIKE 'tc_%'",
                                           "DELETE FROM tcma_log.key_setting WHERE key_name LIKE 'tc_%'")
 
-        clsConn.beginTransaction()
+        Assert.True(clsConn.beginTransaction())
         Assert.True(clsConn.bExNonQuery("INSERT INTO key_setting (key_name, key_header) VALUES ('tc_a', 'A')"))
         Assert.True(clsConn.bExNonQuery("INSERT INTO key_setting (key_name, key_header) VALUES ('tc_b', 'B')"))
         Assert.True(clsConn.bCommitTransaction())
 
         Assert.Equal("2", sValue("SELECT COUNT(*) AS v FROM key_setting WHERE key_name LIKE 'tc_%'"))
         Assert.Equal("2", sValue("SELECT COUNT(*) AS v FROM tcma_log.key_setting WHERE key_name LIKE 'tc_%'"))
+
+        'no server answers on this port
+        TestConfig.Write(psPort:="3309")
+        Dim clsDown As clsDB = Nothing
+        arrBoxCaptions(Sub() clsDown = New clsDB())
+        Assert.False(clsDown.beginTransaction())
     End Sub
 
     <Fact>
@@ -93,10 +99,17 @@ Public Class JobTests
                                           "CREATE TABLE IF NOT EXISTS tsw.t_switch (id INT)",
                                           "DELETE FROM tsw.t_switch")
         Assert.True(clsConn.setDBScheme("tsw"))
+        Assert.Equal("tsw", clsConn.sExReader("SELECT DATABASE() AS v", "v"))
         Assert.False(clsConn.setDBScheme("tsw_none"))
 
         Assert.True(clsConn.bExNonQuery("INSERT INTO t_switch (id) VALUES (1)", False, "", "tsw"))
         Assert.Equal("1", sValue("SELECT COUNT(*) AS v FROM tsw.t_switch"))
+
+        'a Config without Location leaves no connection
+        TestConfig.Write("1", "", "en")
+        Dim clsNoConn As clsDB = Nothing
+        arrBoxCaptions(Sub() clsNoConn = New clsDB())
+        Assert.False(clsNoConn.setDBScheme("tsw"))
     End Sub
 
     <Fact>

@@ -5,7 +5,7 @@ Public Module TestConfig
 
     Public ReadOnly sConfigPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(clsDB).Assembly.Location), "Config")
 
-    Public Sub Write(Optional ByVal psType As String = "1", Optional ByVal psLocation As String = "7", Optional ByVal psLanguage As String = "en")
+    Public Sub Write(Optional ByVal psType As String = "1", Optional ByVal psLocation As String = "7", Optional ByVal psLanguage As String = "en", Optional ByVal psPort As String = "3307")
         Dim ds As New DataSet("NewDataSet")
         Dim dt As DataTable = ds.Tables.Add("setting")
         dt.Columns.Add("name")
@@ -14,7 +14,7 @@ Public Module TestConfig
         If psLocation <> "" Then dt.Rows.Add("Location", psLocation)
         If psLanguage <> "" Then dt.Rows.Add("Language", psLanguage)
         dt.Rows.Add("Source", "127.0.0.1")
-        dt.Rows.Add("Port", "3307")
+        dt.Rows.Add("Port", psPort)
         ds.WriteXml(sConfigPath)
     End Sub
 
