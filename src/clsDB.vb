@@ -369,7 +369,7 @@ Public Class clsDB
                 '1th Read Type
                 dr = .Select("name = 'Type'")
                 If dr.Length = 0 Then
-                    dbTypeValue = CStr(0)
+                    dbTypeValue = "0"
 
 
                     newDR = .NewRow
@@ -424,7 +424,7 @@ Public Class clsDB
                 ''''''''''''''''''''''''''''''''Complusory arguments'''''''''''''''''''''''''''''''
 
                 Select Case dbTypeValue
-                    Case CStr(0)
+                    Case "0"
                         'Access
                         If sSource = "TCMA" Then
                             sSource = sWorkingPath.Substring(0, sWorkingPath.LastIndexOf(Path.DirectorySeparatorChar)) & "\" & "TCMA"
@@ -450,7 +450,7 @@ Public Class clsDB
 
                         Return True
 
-                    Case CStr(1)
+                    Case "1"
                         '7th Create Connection Based on dbType
                         sConnStr = "Driver={MySQL ODBC " & sODBCVer & " Driver};Server=" & sSource & ";charset=UTF8;Database=" & sTcmaDb & ";User=" & sUser & ";Password=" & sPWD & ";Port=" & sPort & ";"
                         conn = New OdbcConnection(sConnStr)
@@ -461,7 +461,7 @@ Public Class clsDB
                         End If
                         Return True
 
-                    Case CStr(2)
+                    Case "2"
                         'Start of 5th TestConnection
                         sConnStr = "Driver={SQL Server Native Client 10.0};Server=" & sSource & "\SQLEXPRESS; Database=" & sTcmaDb & ";Trusted_Connection=yes;"
                         conn = New OdbcConnection(sConnStr)
@@ -477,7 +477,7 @@ Public Class clsDB
 
                                 '2012-06-18 - auto write mysql connection
                                 dr = .Select("name = 'Type'")
-                                dr(0)("value") = CInt(1)
+                                dr(0)("value") = 1
                                 sDBType = dr(0)("value").ToString
                                 ds.WriteXml(sAPPPATH)
 
@@ -774,11 +774,11 @@ Public Class clsDB
 
                     '-----------Access, SQL Server system-----------
                     Select Case sDBType
-                        Case CStr(0), CStr(2)
+                        Case "0", "2"
                             command.ExecuteNonQuery()
                             conn.Close()
                             Return True
-                        Case CStr(1)
+                        Case "1"
                             '-----------MySQL-----------
                             If pbLog = True Then
                                 muTrans = conn.BeginTransaction()
@@ -829,9 +829,9 @@ Public Class clsDB
                 writeQueryTime(SQL, Now - dtSt)
 
                 Select Case sDBType
-                    Case CStr(0), CStr(2)  'Access, SQL Server
+                    Case "0", "2"  'Access, SQL Server
                         Return True
-                    Case CStr(1)  'MySQL                           
+                    Case "1"  'MySQL                           
                         If pbLog = True Then
                             '2009-04-06-17.13.36-------------------------------start
                             If Not bActionLog(SQL, psPatID) Then
@@ -1043,7 +1043,7 @@ Public Class clsDB
 
         Try
             Dim sKeyName As String = psKeyName.Replace("'", "''")
-            If sDBType = CStr(1) Then
+            If sDBType = "1" Then
                 sKeyName = psKeyName.Replace("\", "\\").Replace("'", "''")
             End If
 
