@@ -628,10 +628,6 @@ Public Class clsDB
                 Threading.Thread.Sleep(5000)
             End While
 
-            While Not bPowerMode
-                Threading.Thread.Sleep(5000)
-            End While
-
             If conn.State = ConnectionState.Closed Then
                 conn.Open()
             End If
