@@ -55,9 +55,9 @@ Public Class clsDB
             Array.Copy(temp, 0, hash, 15, 16)
             AES.Key = hash
             AES.Mode = Security.Cryptography.CipherMode.ECB
-            Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
+            Dim AESEncrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateEncryptor
             Dim Buffer As Byte() = System.Text.ASCIIEncoding.UTF8.GetBytes(input)
-            encrypted = System.Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
+            encrypted = System.Convert.ToBase64String(AESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
             Return encrypted
         Catch ex As Exception
             EL.errLog(ex, "")
@@ -76,9 +76,9 @@ Public Class clsDB
             Array.Copy(temp, 0, hash, 15, 16)
             AES.Key = hash
             AES.Mode = Security.Cryptography.CipherMode.ECB
-            Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateDecryptor
+            Dim AESDecrypter As System.Security.Cryptography.ICryptoTransform = AES.CreateDecryptor
             Dim Buffer As Byte() = Convert.FromBase64String(input)
-            decrypted = System.Text.ASCIIEncoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
+            decrypted = System.Text.ASCIIEncoding.UTF8.GetString(AESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
             Return decrypted
         Catch ex As Exception
             EL.errLog(ex, "")
@@ -1239,7 +1239,7 @@ Public Class clsDB
         '2013-01-02 add exception: update system date
         Dim arrCurrent() As String
         Dim arrInvariant() As String
-        Dim arrDateTryParse As DateTime
+        Dim dtTryParse As DateTime
 
         If pdtOriTbl.Columns.Contains("location_id") Then
             If pdtOriTbl.TableName = "patient_package" Then
@@ -1272,8 +1272,8 @@ Public Class clsDB
                 arrCurrent = CType(arrCurrentInfo.ToArray(GetType(System.String)), String())
                 arrInvariant = CType(arrInvariantInfo.ToArray(GetType(System.String)), String())
 
-                If DateTime.TryParseExact(pdtOriTbl.Rows(0).Item(i).ToString, arrInvariant, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, arrDateTryParse) _
-                Or DateTime.TryParseExact(pdtOriTbl.Rows(0).Item(i).ToString, arrCurrent, System.Globalization.CultureInfo.CurrentCulture, System.Globalization.DateTimeStyles.None, arrDateTryParse) Then
+                If DateTime.TryParseExact(pdtOriTbl.Rows(0).Item(i).ToString, arrInvariant, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dtTryParse) _
+                Or DateTime.TryParseExact(pdtOriTbl.Rows(0).Item(i).ToString, arrCurrent, System.Globalization.CultureInfo.CurrentCulture, System.Globalization.DateTimeStyles.None, dtTryParse) Then
                     parrCondition.Add("'" & Format(CDate(pdtOriTbl.Rows(0).Item(i)), "yyyy/MM/dd HH:mm:ss") & "'")
                 Else
                     parrCondition.Add(IIf(pdtOriTbl.Rows(0).Item(i).ToString = "", "NULL", "'" & pdtOriTbl.Rows(0).Item(i).ToString.Replace("'", "''") & "'"))
@@ -1881,10 +1881,10 @@ Public Class clsDB
     Public Sub LOG_SQL(ByVal SQL As String)
         If IO.File.Exists("_DEBUG") Then
             Dim ost As New StackTrace
-            Dim intfrGrp = ost.GetFrames.Skip(1).Take(3).ToArray()
+            Dim arrFrame = ost.GetFrames.Skip(1).Take(3).ToArray()
             Dim strOutput = ""
 
-            For Each sf In intfrGrp.Reverse()
+            For Each sf In arrFrame.Reverse()
                 Dim sm As System.Reflection.MethodBase = sf.GetMethod
                 Dim sModuleName As String = sm.Module.Name
 
@@ -1915,17 +1915,17 @@ Public Class clsDB
         Dim sDefaultClientConfig As String = "General"
 
         Try
-            Dim getRegistry As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\FendaNex Informatics Limited\TCMA")
-            If getRegistry IsNot Nothing Then
+            Dim regKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\FendaNex Informatics Limited\TCMA")
+            If regKey IsNot Nothing Then
 
-                Dim addField As String = getRegistry.GetValue("Owner", "")
-                If Not addField = "" Then
-                    If DBPassword.ContainsKey(addField) Then
-                        sDefaultClientConfig = addField
+                Dim sOwner As String = regKey.GetValue("Owner", "")
+                If Not sOwner = "" Then
+                    If DBPassword.ContainsKey(sOwner) Then
+                        sDefaultClientConfig = sOwner
                     End If
                 End If
 
-                getRegistry.Close()
+                regKey.Close()
             End If
 
         Catch ex As Exception
