@@ -1,7 +1,7 @@
 Imports DLL_Connection
 Imports Xunit
 
-'transactions, keys, connection settings, errors and encryption: the rules the jobs rest on
+'transactions, keys, connection settings, errors and encryption: the rules under those uses
 Public Class RuleTests
 
     <Fact>

@@ -1,8 +1,8 @@
 Imports DLL_Connection
 Imports Xunit
 
-'one test a job of the library, as a calling program uses clsDB
-Public Class JobTests
+'one test for each thing the library does, as a calling program uses clsDB
+Public Class UsageTests
 
     <Fact>
     Public Sub ConnectFromConfig()
